@@ -108,7 +108,7 @@ Public Class DrariTix
         Dim company_file As String
         Dim company_name_file() As String
         Dim myrecipients As String
-        If Directory.GetFiles(MyDrive, "*.PCL").Length = 0 Then
+        If Dir(MyDrive & "*.PCL") = "" Then
             Exit Sub
         End If
         EmailTimer.Enabled = False
@@ -129,9 +129,9 @@ Public Class DrariTix
 
             Me.CmdPDF(FILE_NAME.Trim, company_name_file(0).Trim & "_" & company_name_file(1).Trim & company_name_file(2).Trim, email_Address, Email_Mailbox, Email_replyto)
 
-            File.Delete(MyDrive & company_file.Trim)
+            Kill(MyDrive & company_file.Trim)
 
-            File.Delete(MyDrive & FILE_NAME)
+            Kill(MyDrive & FILE_NAME)
 
         Catch exp As Exception
             UpdateLogFile("Sub CMDSTART error" & exp.Message)

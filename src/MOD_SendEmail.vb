@@ -26,7 +26,7 @@ Module MOD_SendEmail
             MailMessage.Subject = "HP3000 Reports from: " & Email_replyto.Trim & " Company: " & company_name.Trim
             MailMessage.Body = "<font face=verdana color=red><h4> Report: " & myspoolid.Trim & " </h4><pre><font color=blue> " & "was sent by " & company_name.Trim & " HP3000 Report Delivery Job " & "</pre></font>"
 
-            SmtpMail.UseDefaultCredentials = True
+            SmtpMail.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials
             SmtpMail.DeliveryMethod = SmtpDeliveryMethod.Network
             MailMessage.Attachments.Clear()
             attachments = New System.Net.Mail.Attachment(pdf_Filename)
