@@ -163,11 +163,11 @@ Public Class DrariTix
                 CMDLINE = CMDLINE & " -S"
             End If
 
-            If Not Trim(Mid(mylocalname, 1, 3)) = "PIC" Or Not Trim(Mid(mylocalname, 1, 3)) = "INV" Or Not Trim(Mid(mylocalname, 1, 3)) = "CRM" Or Not Trim(Mid(mylocalname, 1, 3)) = "CRE" Or Not Trim(Mid(mylocalname, 1, 5)) = "PTLAB" Then
+            If Not Trim(Mid(mylocalname, 1, 3)) = "PIC" And Not Trim(Mid(mylocalname, 1, 3)) = "INV" And Not Trim(Mid(mylocalname, 1, 3)) = "CRM" And Not Trim(Mid(mylocalname, 1, 3)) = "CRE" And Not Trim(Mid(mylocalname, 1, 5)) = "PTLAB" Then
                 CMDLINE = CMDLINE & " -S -L"
             End If
 
-            STATUS = Shell(CMDLINE, AppWinStyle.Hide, True, 3000)
+            STATUS = Shell(CMDLINE, AppWinStyle.Hide, True)
 
             If STATUS <> 0 Then
                 Exit Sub

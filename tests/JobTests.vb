@@ -88,6 +88,20 @@ Public Class JobTests
         Assert.Empty(Mails())
     End Sub
 
+    <Fact>
+    Public Sub SlowConversionIsWaitedForAndInvoiceIsNotLandscape()
+        ' The converter stand-in behind a script that notes its command line and takes longer than 3 seconds.
+        Dim converter = Path.Combine(Folder, "C:", "EDI", "pcl2pdf32.exe")
+        File.Move(converter, converter & ".real")
+        File.WriteAllText(converter, "#!/bin/sh" & vbLf & "echo ""$*"" > " & Folder & "/args" & vbLf & "sleep 5" & vbLf & "exec mono " & converter & ".real ""$@""" & vbLf)
+        Run("chmod", "+x " & converter)
+        Spool("INV500_J2_04", "FOURTH CO", "four@fourth.example", "", "")
+
+        WaitFor(Function() Mails().Length = 1 OrElse Not File.Exists(Path.Combine(Email, "INV500_J2_04.PCL")))
+        Assert.Single(Mails())
+        Assert.DoesNotContain("-L", File.ReadAllText(Path.Combine(Folder, "args")))
+    End Sub
+
     ' Company file first (four fields of 1024 characters), then the spool.
     Private Sub Spool(ByVal name As String, ByVal company As String, ByVal recipient As String, ByVal host As String, ByVal replyTo As String)
         File.WriteAllText(Path.Combine(Email, "CMP" & name.Split("_"c)(2)), company.PadRight(1024) & recipient.PadRight(1024) & host.PadRight(1024) & replyTo.PadRight(1024))
