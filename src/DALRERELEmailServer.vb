@@ -177,6 +177,7 @@ Public Class DrariTix
 
         Catch exp As Exception
             UpdateLogFile("sub CMDPDF error" & exp.Message)
+            Throw
         End Try
 
     End Sub

@@ -44,6 +44,7 @@ Module MOD_SendEmail
             UpdateLogFile("Attachment" & pdf_Filename)
             UpdateLogFile(exp.Message)
             UpdateLogFile(exp.ToString)
+            Throw
         End Try
 
         MailMessage = Nothing

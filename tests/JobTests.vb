@@ -77,7 +77,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub UnresolvableMailHostIsLogged()
+    Public Sub UnresolvableMailHostIsLoggedAndSpoolKept()
         ' Under mono-service, MOD_SendEmail logs beside mono-service.exe, in Mono's own folder.
         Dim monoLog = Path.Combine(Path.GetDirectoryName(GetType(Object).Assembly.Location), "DALREREL_EmailServerlog.txt")
         Dim recipient = Guid.NewGuid().ToString("N") & "@third.example"
@@ -85,6 +85,8 @@ Public Class JobTests
 
         WaitFor(Function() File.Exists(monoLog) AndAlso File.ReadAllText(monoLog).Contains("To: " & recipient))
         Assert.Contains("THERE IS A PROBLEM EMAILING", File.ReadAllText(monoLog))
+        WaitFor(Function() File.ReadAllText(Log).Contains("Sub CMDSTART error") OrElse Not File.Exists(Path.Combine(Email, "CMP09")))
+        Assert.True(File.Exists(Path.Combine(Email, "CMP09")) AndAlso File.Exists(Path.Combine(Email, "INV400_J1_09.PCL")))
         Assert.Empty(Mails())
     End Sub
 
