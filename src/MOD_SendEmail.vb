@@ -45,6 +45,9 @@ Module MOD_SendEmail
             UpdateLogFile(exp.Message)
             UpdateLogFile(exp.ToString)
             Throw
+        Finally
+            MailMessage.Attachments.Dispose()
+            SmtpMail.Dispose()
         End Try
 
         MailMessage = Nothing
