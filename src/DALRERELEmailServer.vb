@@ -9,7 +9,7 @@ Imports System.Timers.Timer
 Module email_bas
     Public company_name As String
     Public Email_replyto As String
-    Public Email_Mailbox As String
+    Public Email_MailHost As String
 
     Public Sub runshell(ByRef cmdline As String)
         Dim ids As Integer
@@ -124,10 +124,10 @@ Public Class DrariTix
 
             company_name = myrecipients.Substring(0, 1024).Trim
             email_Address = myrecipients.Substring(1024, 1024).Trim
-            Email_Mailbox = myrecipients.Substring(2048, 1024).Trim
+            Email_MailHost = myrecipients.Substring(2048, 1024).Trim
             Email_replyto = myrecipients.Substring(3072, 1024).Trim
 
-            Me.CmdPDF(FILE_NAME.Trim, company_name_file(0).Trim & "_" & company_name_file(1).Trim & company_name_file(2).Trim, email_Address, Email_Mailbox, Email_replyto)
+            Me.CmdPDF(FILE_NAME.Trim, company_name_file(0).Trim & "_" & company_name_file(1).Trim & company_name_file(2).Trim, email_Address, Email_MailHost, Email_replyto)
 
             Kill(MyDrive & company_file.Trim)
 
@@ -141,7 +141,7 @@ Public Class DrariTix
 
     End Sub
 
-    Private Sub CmdPDF(ByVal pclfile As String, ByRef myspoolid As String, ByRef email_Address As String, ByRef Email_Mailbox As String, ByRef Email_replyto As String)
+    Private Sub CmdPDF(ByVal pclfile As String, ByRef myspoolid As String, ByRef email_Address As String, ByRef Email_MailHost As String, ByRef Email_replyto As String)
         Dim PDF_File As String
         Dim CMDLINE As String
         Dim mylocalname As String
@@ -173,7 +173,7 @@ Public Class DrariTix
                 Exit Sub
             End If
 
-            MOD_SendEmail.send_email(PDF_File, email_Address, myspoolid, company_name, Email_Mailbox, Email_replyto)
+            MOD_SendEmail.send_email(PDF_File, email_Address, myspoolid, company_name, Email_MailHost, Email_replyto)
 
         Catch exp As Exception
             UpdateLogFile("sub CMDPDF error" & exp.Message)

@@ -5,18 +5,18 @@ Module MOD_SendEmail
     Public Sub send_email(ByRef pdf_Filename As String, _
                         ByRef email_Address As String, _
                     ByRef myspoolid As String, _
-                   ByRef company_name As String, ByRef Email_Mailbox As String, ByRef Email_replyto As String)
+                   ByRef company_name As String, ByRef Email_MailHost As String, ByRef Email_replyto As String)
 
         Dim attachments As System.Net.Mail.Attachment
 
         If Email_replyto.Trim.Length = 0 Then
             Email_replyto = "reports@mailer.example"
         End If
-        If Email_Mailbox.Trim.Length = 0 Then
-            Email_Mailbox = "localhost"
+        If Email_MailHost.Trim.Length = 0 Then
+            Email_MailHost = "localhost"
         End If
         Dim MailMessage As New MailMessage(Email_replyto.Trim, email_Address.Trim)
-        Dim SmtpMail As New SmtpClient(Email_Mailbox)
+        Dim SmtpMail As New SmtpClient(Email_MailHost)
 
         Try
 
